@@ -1,0 +1,60 @@
+Public Class clsTimezone
+
+    Public Function GetTimezoneBias() As String
+        'Bias from UTC
+        Dim TimeBias As String
+        Dim tsOffset As New TimeSpan
+        tsOffset = TimeZone.CurrentTimeZone.GetUtcOffset(Now)
+
+        ' Hours keep their sign and minutes are taken as absolute. For example, +5:30 gives "0530"
+        ' and -3:30 gives "-0330".
+        TimeBias = Format(tsOffset.Hours, "00") & Format(Math.Abs(tsOffset.Minutes), "00")
+        ' A non-negative offset gets an explicit "+", as the Date header format requires.
+        If Left(TimeBias, 1) <> "-" Then TimeBias = "+" & TimeBias
+        GetTimezoneBias = TimeBias
+
+    End Function
+
+    Public Function ConvertToLocalTimeZone(ByVal DateString As String) As Date
+
+        ' A trailing "(zone name)" comment is dropped before parsing.
+        Dim ibrackets As Long = InStr(DateString, "(")
+        If ibrackets > 0 Then
+            DateString = Left(DateString, ibrackets - 1)
+        End If
+        Dim iBias As Long = InStrRev(DateString, "-")
+        If iBias = 0 Then iBias = InStrRev(DateString, "+")
+
+
+        Dim TimeZoneBias2 As String = ""
+        If iBias > 0 Then
+            TimeZoneBias2 = Mid(DateString, iBias)
+            DateString = Left(DateString, iBias - 1)
+        End If
+
+        ' Removes the weekday name that comes before the comma.
+        Dim iColon As Long = InStr(DateString, ",")
+
+        If iColon > 0 Then
+            DateString = Mid(DateString, iColon + 1)
+        End If
+
+        DateString = Trim(DateString)
+
+        TimeZoneBias2 = Trim(TimeZoneBias2)
+        Dim mm As Integer = Right(TimeZoneBias2, 2)
+        Dim hh As Integer = Val(Left(TimeZoneBias2, Len(TimeZoneBias2) - 2))
+
+        Dim d As Date = DateValue(DateString)
+        d = d & TimeValue(DateString)
+        d.Subtract(TimeSerial(hh, mm, 0))
+
+        Dim TimeZoneBias As String = GetTimezoneBias()
+        mm = Right(TimeZoneBias, 2)
+        hh = Val(Left(TimeZoneBias, Len(TimeZoneBias) - 2))
+        Dim d2 As Date = d & TimeSerial(hh, mm, 0)
+        Return d2
+
+    End Function
+
+End Class
