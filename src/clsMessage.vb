@@ -1,7 +1,7 @@
 Imports LibSpacejock
 Imports LibSpacejock.SJFile
 Imports System.Text
-Imports LibSpacejockWin.Globals.modGlobals
+Imports LibLorbetoWin.Globals.modGlobals
 Imports AlveLix.modMailSubs
 Imports System.Net.Mail
 

@@ -101,6 +101,8 @@ Public Class clsServers
 
             Erase tempString
 
+            LoadServers = True
+
         Catch ex As Exception
 
             cLog.AddAction(ex, MethodBase.GetCurrentMethod)

@@ -4,7 +4,7 @@ Public Module modLibMailSubs
     ''' failures come from clsServers.
     ''' </summary>
     Public Function POP3Server(ByVal ID As Integer) As AlveLix.clsServer
-        POP3Server = cPOP3Servers.Item(ID)
+        POP3Server = cPOP3Servers.Server(ID)
     End Function
 
     Public Function POP3ServerByTitle(ByVal Title As String) As AlveLix.clsServer
@@ -33,7 +33,7 @@ Public Module modLibMailSubs
     End Function
 
     Public Function SMTPServer(ByVal ID As Integer) As AlveLix.clsServer
-        SMTPServer = cSMTPServers.Item(ID)
+        SMTPServer = cSMTPServers.Server(ID)
     End Function
 
     Public Function SMTPServerByTitle(ByVal Title As String) As AlveLix.clsServer

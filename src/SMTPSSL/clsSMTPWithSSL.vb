@@ -1,6 +1,6 @@
 Imports system.Net.Sockets,System.Security.Cryptography.X509Certificates.X509Certificate
 Imports system.io,system.text
-Imports LibLorbeto.globals
+Imports LibLorbetoWin.Globals
 Imports LibLorbetoWin
 
 Namespace SMTPSSL
