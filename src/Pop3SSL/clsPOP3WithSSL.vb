@@ -156,14 +156,14 @@ Public Class clsPOP3WithSSL
 
       LastResponse = Reader.ReadLine
 
-      sb.AppendLine(LastResponse)
+      sb.Append(LastResponse & vbCrLf)
 
       ' A reply with no "+OK" status has no body, so only the status line is returned.
       If LastResponse.StartsWith("+OK") Then
         While ProcessMultiLineResponse(LastResponse)
-          sb.AppendLine(LastResponse)
+          sb.Append(LastResponse & vbCrLf)
         End While
-        sb.AppendLine(LastResponse)
+        sb.Append(LastResponse & vbCrLf)
       End If
       Return sb.ToString
     End Function
