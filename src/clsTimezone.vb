@@ -46,13 +46,13 @@ Public Class clsTimezone
         Dim hh As Integer = Val(Left(TimeZoneBias2, Len(TimeZoneBias2) - 2))
 
         Dim d As Date = DateValue(DateString)
-        d = d & TimeValue(DateString)
-        d.Subtract(TimeSerial(hh, mm, 0))
+        d = d.Add(TimeValue(DateString).TimeOfDay)
+        d = d.Subtract(New TimeSpan(hh, Math.Sign(hh) * mm, 0))
 
         Dim TimeZoneBias As String = GetTimezoneBias()
         mm = Right(TimeZoneBias, 2)
         hh = Val(Left(TimeZoneBias, Len(TimeZoneBias) - 2))
-        Dim d2 As Date = d & TimeSerial(hh, mm, 0)
+        Dim d2 As Date = d.Add(New TimeSpan(hh, Math.Sign(hh) * mm, 0))
         Return d2
 
     End Function

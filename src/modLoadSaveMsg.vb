@@ -122,7 +122,7 @@ Public Module modLoadSaveMsg
 
                     If inputstring Is Nothing Then Exit Do
 
-                    ReturnString.AppendLine(inputstring)
+                    ReturnString.Append(inputstring & vbCrLf)
 
                     If inputstring = "" Then EndHeaders += 1
 
