@@ -146,8 +146,24 @@ Public Class clsMessage
         Return cReply
     End Function
 
+    ''' <summary>
+    ''' The reverse of AsMail: the addresses and subject become header lines above the body, which
+    ''' CreateFromText parses, and each attachment's name is added.
+    ''' </summary>
     Public Function PopulateFromMail(cMail As MailMessage) As Boolean
-        cLog.AddAction("Stub", System.Reflection.MethodInfo.GetCurrentMethod)
+        Dim sbTemp As New StringBuilder
+        If cMail.From IsNot Nothing Then sbTemp.Append("From: " & cMail.From.ToString & vbCrLf)
+        If cMail.To.Count > 0 Then sbTemp.Append("To: " & cMail.To.ToString & vbCrLf)
+        If cMail.CC.Count > 0 Then sbTemp.Append("Cc: " & cMail.CC.ToString & vbCrLf)
+        If cMail.Bcc.Count > 0 Then sbTemp.Append("Bcc: " & cMail.Bcc.ToString & vbCrLf)
+        If cMail.ReplyToList.Count > 0 Then sbTemp.Append("Reply-To: " & cMail.ReplyToList.ToString & vbCrLf)
+        If cMail.Sender IsNot Nothing Then sbTemp.Append("Sender: " & cMail.Sender.ToString & vbCrLf)
+        sbTemp.Append("Subject: " & cMail.Subject & vbCrLf & vbCrLf & cMail.Body & vbCrLf)
+        CreateFromText(sbTemp.ToString, False)
+        For Each vAttachment As Attachment In cMail.Attachments
+            AddAttachment(vAttachment.Name)
+        Next
+        Return True
     End Function
 
     Public Sub CreateFromText(ByRef strMessage As String, ByVal vHeaderOnly As Boolean)

@@ -111,9 +111,12 @@ Public Class MailServerTests
             "Cc: carl@example.test" & vbCrLf & "Bcc: dora@example.test" & vbCrLf & "Subject: Sent" & vbCrLf & vbCrLf &
             "Sent body" & vbCrLf, False)
         Dim cSMTP As New SMTPSSL.clsSMTPWithSSL
+        Dim Sent As New List(Of String)
+        AddHandler cSMTP.SentMessage, Sub(Subject As String) Sent.Add(Subject)
         Assert.True(cSMTP.Connect(NewSmtpServer(Port, Auth, SSL)))
         Assert.True(cSMTP.SendEmail(cMessage))
         cSMTP.CloseConnection()
+        Assert.Equal({"Sent"}, Sent)
 
         Dim Fetched As String = Assert.Single(FetchAll())
         Assert.Matches("X-RcptTo: bob@example.test, carl@example.test, dora@example.test\r\n", Fetched)
@@ -142,6 +145,7 @@ Public Class MailServerTests
         Dim cSMTP As New SMTPSSL.clsSMTPWithSSL
         Dim Errors As New List(Of String)
         AddHandler cSMTP.SendError, Sub(Text As String) Errors.Add(Text)
+        AddHandler cSMTP.SentMessage, Sub(Subject As String) Errors.Add("sent " & Subject)
         Assert.True(cSMTP.Connect(NewSmtpServer(11587, True, False)))
         Assert.False(cSMTP.SendEmail(cMessage))
         cSMTP.CloseConnection()

@@ -149,6 +149,24 @@ Public Class MessageTests
     End Sub
 
     <Fact>
+    Public Sub PopulatesFromSystemNetMail()
+        Dim cOriginal As clsMessage = Parse("From: Anne Smith <anne@example.test>" & vbCrLf & "Cc: carl@example.test" & vbCrLf &
+            "Content-Type: text/plain" & vbCrLf & PlainText.Substring(PlainText.IndexOf("To:")))
+        Dim cMail As Net.Mail.MailMessage = cOriginal.AsMail()
+        Dim cMessage As New clsMessage
+        Assert.True(cMessage.PopulateFromMail(cMail))
+        Assert.Equal("hello there", cMessage.Subject)
+        Assert.Equal("anne@example.test", ExtractEmail(cMessage.From))
+        Assert.Equal("Anne Smith", ExtractName(cMessage.From))
+        Assert.Equal(cOriginal.To_Email, cMessage.To_Email)
+        Assert.Equal("carl@example.test", cMessage.CC)
+        Assert.Equal(cOriginal.MessageBody.Trim(), cMessage.MessageBody.Trim())
+        Assert.Equal(cMail.Attachments.Count, cMessage.AttachmentNames.Count)
+        Assert.Contains("Subject: hello there" & vbCrLf, cMessage.RawMessage())
+        Assert.Contains("Cc: carl@example.test" & vbCrLf, cMessage.RawMessage())
+    End Sub
+
+    <Fact>
     Public Sub AddressAndMimeHelpers()
         Assert.Equal("anne@example.test", ExtractEmail("Anne <Anne@Example.TEST>"))
         Assert.Equal("anne@example.test", ExtractEmail("anne @example.test (Anne)"))

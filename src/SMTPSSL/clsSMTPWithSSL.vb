@@ -297,6 +297,7 @@ Public Class clsSMTPWithSSL
                 Exit Function
             End If
             rv = True
+            RaiseEvent SentMessage(mvarSubject)
 
         Catch ex As Exception
             rv = False
