@@ -66,7 +66,8 @@ Public Class frmEditServer
 
     Private Sub frmEditServer_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         ' Only a user close while the dialog is shown counts as a cancel. Other close reasons, and
-        ' the FormClosing that Mono raises when OK or Cancel hides the dialog, leave Cancelled as it was.
+        ' the FormClosing that Mono raises when OK or Cancel hides the dialog, leave Cancelled as
+        ' it was.
         If e.CloseReason = CloseReason.UserClosing AndAlso Visible Then
             Cancelled = True
         End If
