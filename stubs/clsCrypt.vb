@@ -7,11 +7,18 @@ Namespace LibLorbeto
 
     Friend Module modCrypt
 
+        ' Derived once, not on every encrypt or decrypt.
+        Private ReadOnly Key() As Byte = DeriveKey()
+
+        Private Function DeriveKey() As Byte()
+            Using cKey As New Rfc2898DeriveBytes("LibLorbeto stand-in", Encoding.ASCII.GetBytes("AlveLix!"), 1000)
+                Return cKey.GetBytes(32)
+            End Using
+        End Function
+
         Private Function NewAes() As Aes
             Dim cAes As Aes = Aes.Create()
-            Using cKey As New Rfc2898DeriveBytes("LibLorbeto stand-in", Encoding.ASCII.GetBytes("AlveLix!"), 1000)
-                cAes.Key = cKey.GetBytes(32)
-            End Using
+            cAes.Key = Key
             Return cAes
         End Function
 
