@@ -1,74 +1,99 @@
-' Example host program. It keeps the local servers that mail/servers starts in server lists,
-' sends a message through SMTP with AUTH LOGIN over SSL, fetches the inbox over POP3S, saves each
-' message as an .eml file, reads the file back and deletes the message from the server.
-' Start the servers first (as root): mail/servers start
+' Example host program: plays the part of the mail program that uses AlveLix. It keeps its server
+' lists (pop3.xml, smtp.xml) in the folder given first on its command line, and saves fetched
+' messages there.
+'   AlveLix.Example FOLDER edit pop3|smtp [title]    Edit Server dialog on a new or named server
+'   AlveLix.Example FOLDER send FILE.eml             sends the file through the first SMTP server
+'   AlveLix.Example FOLDER fetch                     fetches each POP3 inbox into FOLDER
+'   AlveLix.Example FOLDER test                      shows the Test Sending form
 Imports System.IO
 
 Module Program
 
-    Sub Main()
-        Dim Folder As String = Path.Combine(Path.GetTempPath(), "alvelix-example")
+    <STAThread>
+    Sub Main(ByVal Args() As String)
+        If Args.Length < 2 Then
+            Console.WriteLine("Usage: AlveLix.Example FOLDER edit pop3|smtp [title] | send FILE.eml | fetch | test")
+            Return
+        End If
+        Dim Folder As String = Args(0)
         Directory.CreateDirectory(Folder)
+        cPOP3Servers = New clsServers(Path.Combine(Folder, "pop3.xml"))
+        cSMTPServers = New clsServers(Path.Combine(Folder, "smtp.xml"))
+        cPOP3Servers.LoadServers()
+        cSMTPServers.LoadServers()
+        Try
+            Select Case Args(1)
+                Case "edit"
+                    Edit(Args(2) = "pop3", If(Args.Length > 3, Args(3), ""))
+                Case "send"
+                    Send(Args(2))
+                Case "fetch"
+                    Fetch(Folder)
+                Case "test"
+                    Application.Run(New frmTest)
+            End Select
+        Catch ex As Exception
+            Console.WriteLine("Error: " & ex.Message)
+        End Try
+    End Sub
 
-        ' The host's settings: one POP3 and one SMTP account, stored with encrypted credentials.
-        cPOP3Servers = New clsServers(Path.Combine(Folder, "pop3servers.xml"))
-        cSMTPServers = New clsServers(Path.Combine(Folder, "smtpservers.xml"))
-        Dim cPOP3 As New clsServer("localhost", 11995, False, True)
-        cPOP3.Title = "Local POP3"
-        Dim cSMTP As New clsServer("localhost", 11465, True, True)
-        cSMTP.Title = "Local SMTP"
-        For Each cServer As clsServer In {cPOP3, cSMTP}
-            cServer.Username = "alvelix"
-            cServer.Password = "secret"
+    Private Sub Edit(ByVal POP3 As Boolean, ByVal Title As String)
+        Dim cServer As clsServer = If(POP3, POP3ServerByTitle(Title), SMTPServerByTitle(Title))
+        If cServer.ID = -1 Then cServer.Title = Title
+        Dim frmEdit As New frmEditServer
+        frmEdit.DataToForm(cServer, POP3)
+        frmEdit.ShowDialog()
+        If frmEdit.Cancelled Then
+            Console.WriteLine("Cancelled")
+        ElseIf POP3 Then
+            AddUpdatePOP3(cServer)
+            cPOP3Servers.SaveServers()
+        Else
+            AddUpdateSMTP(cServer)
+            cSMTPServers.SaveServers()
+        End If
+        For Each cListed As clsServer In If(POP3, POP3Servers(), SMTPServers())
+            Console.WriteLine(cListed.TitleAndUser & " at " & cListed.Address & ":" & cListed.Port)
         Next
-        cPOP3.DeleteOnRetrieve = True
-        AddUpdatePOP3(cPOP3)
-        AddUpdateSMTP(cSMTP)
-        cPOP3Servers.SaveServers()
-        cSMTPServers.SaveServers()
+    End Sub
 
-        ' As at the host's next start: the lists are read back from their files.
-        cPOP3Servers = New clsServers(Path.Combine(Folder, "pop3servers.xml"))
-        cSMTPServers = New clsServers(Path.Combine(Folder, "smtpservers.xml"))
-        Console.WriteLine("Servers loaded: " & cPOP3Servers.LoadServers() & ", " & cSMTPServers.LoadServers())
-        cPOP3 = POP3ServerByTitle("local pop3")
-        cSMTP = SMTPServerByTitle("local smtp")
-        Console.WriteLine("POP3: " & cPOP3.TitleAndUser & " at " & cPOP3.Address & ":" & cPOP3.Port)
-        Console.WriteLine("SMTP: " & cSMTP.TitleAndUser & " at " & cSMTP.Address & ":" & cSMTP.Port)
-
-        Dim cMessage As New clsMessage
-        cMessage.CreateFromText("From: AlveLix <alvelix@localhost>" & vbCrLf & "To: Anne <anne@example.test>" & vbCrLf &
-            "Cc: alvelix@localhost" & vbCrLf & "Subject: Hello from AlveLix" & vbCrLf & vbCrLf &
-            "This message went out through SMTP and came back over POP3." & vbCrLf, False)
+    Private Sub Send(ByVal Filename As String)
+        If Not File.Exists(Filename) Then Throw New FileNotFoundException("No such file: " & Filename)
+        Dim cMessage As clsMessage = ReadFullMessage(Filename)
         Dim cSender As New SMTPSSL.clsSMTPWithSSL
-        AddHandler cSender.Status, Sub(Text As String) Console.WriteLine("  SMTP: " & Text)
-        AddHandler cSender.SendError, Sub(Text As String) Console.WriteLine("  SMTP error: " & Text)
-        AddHandler cSender.SentMessage, Sub(Subject As String) Console.WriteLine("  Sent: " & Subject)
-        If cSender.Connect(cSMTP) Then cSender.SendEmail(cMessage)
+        AddHandler cSender.Status, Sub(Text As String) Console.WriteLine("Status: " & Text)
+        AddHandler cSender.SendError, Sub(Text As String) Console.WriteLine("Send error: " & Text)
+        AddHandler cSender.SentMessage, Sub(Subject As String) Console.WriteLine("Sent: " & Subject)
+        If cSender.Connect(SMTPServers()(1)) Then cSender.SendEmail(cMessage)
         cSender.CloseConnection()
+    End Sub
 
-        Dim cInbox As New Pop3SSL.clsPOP3WithSSL(cPOP3.Username, cPOP3.Password, cPOP3.Address, cPOP3.Port, cPOP3.SSLRqd)
-        cInbox.OpenInbox()
-        Console.WriteLine(cInbox.MessageCount() & " message(s) in the inbox")
-        Dim Number As Integer = 0
-        While cInbox.NextEmail(False)
-            Number += 1
-            Dim cReceived As New clsMessage
-            cReceived.CreateFromText(cInbox.MessageData, False)
-            Console.WriteLine("Message " & Number & " (" & cInbox.MessageSize & " bytes)")
-            Console.WriteLine("  From:    " & cReceived.From)
-            Console.WriteLine("  To:      " & cReceived.To_Email & ", Cc: " & cReceived.CC)
-            Console.WriteLine("  Subject: " & cReceived.Subject)
-            Console.WriteLine("  Date:    " & cReceived.SendDate & " (here: " & cReceived.SendDateInLocalZone & ")")
-            Console.WriteLine("  Body:    " & cReceived.StrippedBody)
-            cReceived.Filename = Path.Combine(Folder, "Message" & Number & ".eml")
-            cReceived.Read = True
-            SaveMessage(cReceived)
-            Dim cSaved As clsMessage = ReadMessageHeader(cReceived.Filename)
-            Console.WriteLine("  Saved as " & cReceived.Filename & ", read back: """ & cSaved.Subject & """, read: " & cSaved.Read)
-            If cPOP3.DeleteOnRetrieve Then cInbox.DeleteEmail()
-        End While
-        cInbox.CloseConnection()
+    Private Sub Fetch(ByVal Folder As String)
+        Dim Saved As New List(Of String)
+        For Each cServer As clsServer In POP3Servers()
+            Dim cInbox As New Pop3SSL.clsPOP3WithSSL(cServer.Username, cServer.Password, cServer.Address, cServer.Port, cServer.SSLRqd)
+            cInbox.OpenInbox()
+            Console.WriteLine(cServer.TitleAndUser & ": " & cInbox.MessageCount() & " message(s)")
+            While cInbox.NextEmail(False)
+                Dim cMessage As New clsMessage
+                cMessage.CreateFromText(cInbox.MessageData, False)
+                cMessage.Filename = Path.Combine(Folder, Format(Now, "yyyyMMdd-HHmmss") & "-" & (Saved.Count + 1) & ".eml")
+                SaveMessage(cMessage)
+                ' An unread message's Filename comes back in capitals, path and all, as SaveMessage
+                ' named the file; only the name's part is in capitals on a case-sensitive disk.
+                Saved.Add(Path.Combine(Folder, Path.GetFileName(cMessage.Filename)))
+                If cServer.DeleteOnRetrieve Then cInbox.DeleteEmail()
+            End While
+            cInbox.CloseConnection()
+        Next
+        For Each Filename As String In Saved
+            Dim cHeader As clsMessage = ReadMessageHeader(Filename)
+            Console.WriteLine(Filename)
+            Console.WriteLine("  From:        " & cHeader.From)
+            Console.WriteLine("  Subject:     " & cHeader.Subject)
+            Console.WriteLine("  Sent:        " & cHeader.SendDateInLocalZone)
+            Console.WriteLine("  Attachments: " & ReadFullMessage(Filename).AttachmentFilenames)
+        Next
     End Sub
 
 End Module
