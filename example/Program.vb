@@ -79,9 +79,7 @@ Module Program
                 cMessage.CreateFromText(cInbox.MessageData, False)
                 cMessage.Filename = Path.Combine(Folder, Format(Now, "yyyyMMdd-HHmmss") & "-" & (Saved.Count + 1) & ".eml")
                 SaveMessage(cMessage)
-                ' An unread message's Filename comes back in capitals, path and all, as SaveMessage
-                ' named the file; only the name's part is in capitals on a case-sensitive disk.
-                Saved.Add(Path.Combine(Folder, Path.GetFileName(cMessage.Filename)))
+                Saved.Add(cMessage.Filename)
                 If cServer.DeleteOnRetrieve Then cInbox.DeleteEmail()
             End While
             cInbox.CloseConnection()

@@ -109,7 +109,7 @@ Public Module modLoadSaveMsg
             ' Decided that this was better than the slurping of the file in one go, as
             ' there might be several messages together, thereby upping the memory usage to
             ' 20+ megabyte, and we would have to parse each one separately anyway
-            fsinput = New System.IO.StreamReader(MessageFilename, System.Text.Encoding.UTF8)
+            fsinput = New System.IO.StreamReader(cFile.OpenRead(MessageFilename), System.Text.Encoding.UTF8)
 
             If HeaderOnly Then
 

@@ -46,6 +46,10 @@ Namespace LibLorbeto
             Return Path.GetExtension(Filename).TrimStart("."c)
         End Function
 
+        Public Function OpenRead(ByVal Filename As String) As FileStream
+            Return File.OpenRead(OnDisk(Filename))
+        End Function
+
         Public Function FileExists(ByVal Filename As String) As Boolean
             Return File.Exists(OnDisk(Filename))
         End Function

@@ -99,13 +99,14 @@ Public Class MessageTests
 
     <Fact>
     Public Sub SavesAndReadsMessageFilesAndZipEntries()
-        Dim Folder As String = Path.Combine(Path.GetTempPath(), "alvelix-" & Guid.NewGuid().ToString("N"))
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), "AlveLix Mixed-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Folder)
         Dim cMessage As clsMessage = Parse(PlainText)
         cMessage.Filename = Path.Combine(Folder, "Msg01.eml")
         SaveMessage(cMessage)
         Dim Unread As String = Path.Combine(Folder, "MSG01.EML")
         Assert.True(File.Exists(Unread))
+        Assert.Equal("hello there", ReadFullMessage(cMessage.Filename).Subject)
 
         Dim cFull As clsMessage = ReadFullMessage(Unread)
         Assert.Equal("hello there", cFull.Subject)
@@ -119,6 +120,7 @@ Public Class MessageTests
         cFull.Read = True
         SaveMessage(cFull)
         Assert.Single(Directory.GetFiles(Folder))
+        Assert.Equal("hello there", ReadMessageHeader(cFull.Filename).Subject)
         Assert.True(ReadFullMessage(Unread).Read)
         Assert.Equal("", ReadFullMessage(Path.Combine(Folder, "missing.eml")).Subject)
 
