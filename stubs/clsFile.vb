@@ -58,7 +58,7 @@ Namespace LibLorbeto
         ''' True when the file starts with the UTF-16 byte order mark.
         ''' </summary>
         Public Function IsUnicodeFile(ByVal Filename As String) As Boolean
-            Using fsInput As FileStream = File.OpenRead(OnDisk(Filename))
+            Using fsInput As FileStream = OpenRead(Filename)
                 Return fsInput.ReadByte() = &HFF AndAlso fsInput.ReadByte() = &HFE
             End Using
         End Function
