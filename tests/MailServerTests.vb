@@ -41,6 +41,16 @@ Public Class MailServerTests
         Return Messages
     End Function
 
+    ''' <summary>
+    ''' This machine's sockets still open to the port (established, or closed by the server only).
+    ''' </summary>
+    Private Shared Function OpenSockets(Port As Integer) As List(Of String)
+        Return (From Connection In Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
+                Where Connection.RemoteEndPoint.Port = Port AndAlso (Connection.State = Net.NetworkInformation.TcpState.Established OrElse
+                    Connection.State = Net.NetworkInformation.TcpState.CloseWait)
+                Select Local = Connection.LocalEndPoint.ToString()).ToList()
+    End Function
+
     <Theory>
     <InlineData(11110, False)>
     <InlineData(11995, True)>
@@ -48,6 +58,7 @@ Public Class MailServerTests
         ClearMaildir()
         DropMessage(1, "first")
         Dim Second As String = DropMessage(2, "second")
+        Dim Before As List(Of String) = OpenSockets(Port)
         Dim cPOP3 As Pop3SSL.clsPOP3WithSSL = OpenInbox(Port, SSL)
         Assert.Equal(2, cPOP3.MessageCount())
 
@@ -63,6 +74,8 @@ Public Class MailServerTests
         Assert.Equal("second", cMessage.Subject)
         Assert.Equal("second body", cMessage.MessageBody.Trim())
         cPOP3.CloseConnection()
+        Assert.Empty(OpenSockets(Port).Except(Before))
+        GC.KeepAlive(cPOP3)
     End Sub
 
     <Fact>
@@ -125,6 +138,27 @@ Public Class MailServerTests
         cReceived.CreateFromText(Fetched, False)
         Assert.Equal("Sent", cReceived.Subject)
         Assert.Equal("carl@example.test", cReceived.CC)
+    End Sub
+
+    <Fact>
+    Public Sub SendsEveryBodyLineAsWrittenUnderAnyCulture()
+        ClearMaildir()
+        Dim cMessage As New clsMessage
+        cMessage.PopulateFromMail(New Net.Mail.MailMessage("anne@example.test", "bob@example.test", "Lines", "one" & vbLf & ".two" & vbLf & "." & vbLf & "three"))
+        Dim cSMTP As New SMTPSSL.clsSMTPWithSSL
+        Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            Assert.True(cSMTP.Connect(NewSmtpServer(11025, False, False)))
+            Assert.True(cSMTP.SendEmail(cMessage))
+            cSMTP.CloseConnection()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
+
+        Dim Fetched As String = Assert.Single(FetchAll())
+        Assert.Matches("\r\nDate: (Mon|Tue|Wed|Thu|Fri|Sat|Sun), \d+ (Jan|Feb|Mar|Apr|May|Jun|Jul|Aug|Sep|Oct|Nov|Dec) \d{4} ", Fetched)
+        Assert.EndsWith(vbCrLf & vbCrLf & "one" & vbCrLf & ".two" & vbCrLf & "." & vbCrLf & "three" & vbCrLf & vbCrLf, Fetched)
     End Sub
 
     <Fact>

@@ -218,6 +218,7 @@ Public Class clsPOP3WithSSL
       End If
     Catch ex As Exception
       m_socket = Nothing
+      If TCP1 IsNot Nothing Then TCP1.Close()
       Throw New Exception(ex.Message)
     End Try
 
@@ -310,6 +311,7 @@ Public Class clsPOP3WithSSL
     End Try
     ' With the stream cleared, later calls throw "connection is closed".
     m_socket = Nothing
+    If TCP1 IsNot Nothing Then TCP1.Close()
   End Sub
 
   ''' <summary>
@@ -381,7 +383,7 @@ Public Class clsPOP3WithSSL
     Do
       strData = GetPop3String()
 
-      If strData.StartsWith("-ERR", StringComparison.CurrentCultureIgnoreCase) Then
+      If strData = "" OrElse strData.StartsWith("-ERR", StringComparison.CurrentCultureIgnoreCase) Then
         Return False
       ElseIf strData.StartsWith("+OK", StringComparison.CurrentCultureIgnoreCase) Then
         m_inboxPosition = Index

@@ -176,6 +176,7 @@ Public Class clsSMTPWithSSL
 
         Catch ex As Exception
             m_socket = Nothing
+            If TCP1 IsNot Nothing Then TCP1.Close()
             Throw New Exception(ex.Message)
         End Try
         If m_socket Is Nothing Then
@@ -267,10 +268,10 @@ Public Class clsSMTPWithSSL
 
         End If
         cText.RemoveCRLFFromEnd(mvarRawMessage)
-        ' Bare LF is dropped and every CR becomes CRLF, so the body uses CRLF only, as SMTP
-        ' requires.
-        mvarRawMessage = Replace(mvarRawMessage, vbLf, "")
-        mvarRawMessage = Replace(mvarRawMessage, vbCr, vbCrLf)
+        ' Every line break, whether CRLF, bare CR or bare LF, becomes CRLF, so the body uses CRLF
+        ' only, as SMTP requires.
+        mvarRawMessage = Replace(Replace(mvarRawMessage, vbCrLf, vbLf), vbCr, vbLf)
+        mvarRawMessage = Replace(mvarRawMessage, vbLf, vbCrLf)
         Try
 
             ' The command order must be MAIL FROM, then RCPT TO for each recipient, then DATA. The
@@ -389,6 +390,7 @@ Public Class clsSMTPWithSSL
         Catch ex As Exception
         End Try
         m_socket = Nothing
+        If TCP1 IsNot Nothing Then TCP1.Close()
 
     End Sub
 
@@ -440,13 +442,14 @@ Public Class clsSMTPWithSSL
         SendData("AUTH LOGIN")
         Dim Resp As String = ""
         ' The EHLO reply can span several "250-" lines and SendHELO reads only the first one. This
-        ' loop discards the rest until the reply to AUTH LOGIN arrives. Read errors are swallowed
-        ' here.
+        ' loop discards the rest until the reply to AUTH LOGIN arrives. A read error is passed on,
+        ' which fails the login.
         Do
 
             Try
                 Resp = Reader.ReadLine
             Catch ex As Exception
+                Throw New Exception(ex.Message)
             End Try
         Loop Until Resp Is Nothing OrElse Resp.StartsWith("250") = False
         ' A 334 reply is the server's prompt for the base64 user name.
@@ -563,10 +566,12 @@ Public Class clsSMTPWithSSL
             RaiseEvent Status("Sending BODY")
             ' The Date header is written first, ahead of the raw headers, formatted as weekday,
             ' day, month, year and time, then an offset such as "+0100".
-            SendData("Date: " & Format(Now(), "ddd, d MMM yyyy HH:mm:ss ") & strTimeZoneBias)
+            ' English names are used whatever the culture, as the header requires.
+            SendData("Date: " & Now().ToString("ddd, d MMM yyyy HH:mm:ss ", Globalization.CultureInfo.InvariantCulture) & strTimeZoneBias)
             ' Together with the CRLF added by SendData, this ends the data with CRLF "." CRLF,
-            ' which the server reads as end of message.
-            SendData(mvarRawMessage & vbCrLf & vbCrLf & ".")
+            ' which the server reads as end of message. A line of the message that begins with "."
+            ' gets a second one, which the server removes.
+            SendData(Mid(Replace(vbCrLf & mvarRawMessage, vbCrLf & ".", vbCrLf & ".."), 3) & vbCrLf & vbCrLf & ".")
 
             Resp = GetSMTPString()
 
