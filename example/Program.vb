@@ -78,7 +78,7 @@ Module Program
                 Dim cMessage As New clsMessage
                 cMessage.CreateFromText(cInbox.MessageData, False)
                 cMessage.Filename = Path.Combine(Folder, Format(Now, "yyyyMMdd-HHmmss") & "-" & (Saved.Count + 1) & ".eml")
-                SaveMessage(cMessage)
+                If Not SaveMessage(cMessage) Then Continue While
                 Saved.Add(cMessage.Filename)
                 If cServer.DeleteOnRetrieve Then cInbox.DeleteEmail()
             End While

@@ -138,9 +138,9 @@ Public Class clsMessage
         'Add attachments
         For Each vMimePart As clsMimeType In Me.MimeParts
             Dim vAttachment As Attachment = Attachment.CreateAttachmentFromString(vMimePart.Content, vMimePart.SectionName, System.Text.Encoding.UTF8, vMimePart.ContentType)
-            ' Part text is turned into bytes with Encoding.Default, the system ANSI code page.
-            Dim vIOStream As IO.Stream = New IO.MemoryStream(System.Text.Encoding.Default.GetBytes(vMimePart.Content))
-            Dim vAttach As New Attachment(vIOStream, vMimePart.ContentType)
+            ' A part still in base64 is decoded; other part text is turned into UTF-8 bytes.
+            Dim vIOStream As IO.Stream = New IO.MemoryStream(If(vMimePart.Encoding = "base64", cXML.DecodeMime64String(vMimePart.Content), System.Text.Encoding.UTF8.GetBytes(vMimePart.Content)))
+            Dim vAttach As New Attachment(vIOStream, vMimePart.Filename, vMimePart.ContentType)
             cReply.Attachments.Add(vAttach)
         Next
         Return cReply
@@ -167,7 +167,7 @@ Public Class clsMessage
     End Function
 
     Public Sub CreateFromText(ByRef strMessage As String, ByVal vHeaderOnly As Boolean)
-        Dim iLen As Short
+        Dim iLen As Integer
         Dim aryHeaders() As String
         Dim I As Integer
         Dim vTempHeader As String
@@ -264,6 +264,7 @@ Public Class clsMessage
                         ' by contrast, stores the plain DecodeMime result.
                         m_To = ExtractName(vContent) & " <" & ExtractEmail(vContent) & ">"
                         mvarEncodedTo_Email = vContent
+                        m_strMessageTo = vContent
                     Case "return-path"
                         m_strReturnPath = vContent
                     Case "delivered-to"
@@ -410,12 +411,12 @@ L0:
 
     ''' <summary>
     ''' Checks the parsed Headers but edits only m_RawMessage, so Subject and Headers are unchanged.
-    ''' Every case-sensitive "Subject: " in the raw text gets the prefix.
+    ''' Only the first case-sensitive "Subject: " in the raw text, the header's, gets the prefix.
     ''' </summary>
     Public Sub TagAsSpam()
         'Tags the email as spam
         If InStr(Me.Headers, "Subject: SPAM:") = 0 Then
-            m_RawMessage = Replace(m_RawMessage, "Subject: ", "Subject: SPAM: ")
+            m_RawMessage = Replace(m_RawMessage, "Subject: ", "Subject: SPAM: ", 1, 1)
         End If
     End Sub
 
@@ -1129,19 +1130,18 @@ L0:
                     'Convert any special characters
                     cText.EatCrapFromEnd(vSectionBody)
                     cText.EatCrapFromStart(vSectionBody)
-                    ' Soft line breaks ("=" at line end) are removed and LF is dropped. Then "?="
-                    ' is split so it can't end the encoded word early, and the whole body is
-                    ' decoded as one Q encoded word in the part's charset.
+                    ' Soft line breaks ("=" at line end) are removed and LF is dropped. Then the
+                    ' escapes are decoded in the part's charset.
                     vSectionBody = Replace(vSectionBody, "=" & vbCrLf, "")
                     vSectionBody = Replace(vSectionBody, "=" & vbCr, "")
                     vSectionBody = Replace(vSectionBody, vbLf, "")
-                    vSectionBody = Replace(vSectionBody, "?=", "? =")
-                    vSectionBody = modMailSubs.DecodeMime("=?" & vCharset.ToUpper & "?Q?" & vSectionBody & "?=")
+                    vSectionBody = modMailSubs.QuotedPrintableDecode(vSectionBody, vCharset)
                     ' Clearing the encoding marks the stored content as already decoded.
                     vContentEncoding = ""
                 ElseIf vContentEncoding = "base64" Then
                     Dim Bytes() As Byte = cXML.DecodeMime64String(vSectionBody)
-                    vSectionBody = System.Text.Encoding.ASCII.GetString(Bytes)
+                    ' The part's charset gives the text; a part without one is read as ASCII.
+                    vSectionBody = If(vCharset = "", System.Text.Encoding.ASCII, System.Text.Encoding.GetEncoding(vCharset)).GetString(Bytes)
                     vContentEncoding = ""
                 End If
                 vSectionBody = cText.RemoveDblSpaces(vSectionBody)

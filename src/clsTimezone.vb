@@ -42,6 +42,11 @@ Public Class clsTimezone
         DateString = Trim(DateString)
 
         TimeZoneBias2 = Trim(TimeZoneBias2)
+        ' A zone name such as "GMT" or "UT" in place of an offset is dropped and counts as +0000.
+        If TimeZoneBias2 = "" Then
+            If Right(DateString, 1) Like "[A-Za-z]" Then DateString = Trim(Left(DateString, InStrRev(DateString, " ")))
+            TimeZoneBias2 = "+0000"
+        End If
         Dim mm As Integer = Right(TimeZoneBias2, 2)
         Dim hh As Integer = Val(Left(TimeZoneBias2, Len(TimeZoneBias2) - 2))
 

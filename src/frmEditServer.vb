@@ -45,6 +45,11 @@ Public Class frmEditServer
     ''' </summary>
     Private Sub cmdOk_Click(sender As Object, e As EventArgs) Handles cmdOk.Click
         ' form to server object
+        ' A port that is not a whole number keeps the dialog open, with the port box selected.
+        If Not Integer.TryParse(txtPort.Text, New Integer) Then
+            txtPort.Focus()
+            Exit Sub
+        End If
         cServer.Address = txtAddress.Text
         cServer.AuthorisationRqd = chkAuth.Checked
         cServer.Password = txtPassword.Text

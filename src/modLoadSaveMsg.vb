@@ -195,6 +195,7 @@ Public Module modLoadSaveMsg
         Catch ex As Exception
 
             cLog.AddAction(ex, MethodBase.GetCurrentMethod)
+            If fsinput IsNot Nothing Then fsinput.Close()
 
         End Try
 
@@ -202,7 +203,10 @@ Public Module modLoadSaveMsg
 
     End Function
 
-    Public Sub SaveMessage(ByVal cMessage As clsMessage)
+    ''' <summary>
+    ''' Returns False when the file could not be written or erased; the error is logged.
+    ''' </summary>
+    Public Function SaveMessage(ByVal cMessage As clsMessage) As Boolean
 
         ' STYLE:    ANALYSED OK     25 JUNE 2006
         Dim sClosePath As String
@@ -229,6 +233,7 @@ Public Module modLoadSaveMsg
             Else
                 cFile.EraseFile(sClosePath)
             End If
+            SaveMessage = True
 
         Catch ex As Exception
 
@@ -236,7 +241,7 @@ Public Module modLoadSaveMsg
 
         End Try
 
-    End Sub
+    End Function
 
 
 End Module

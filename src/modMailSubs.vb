@@ -8,8 +8,8 @@ Imports System.Reflection
 Public Module modMailSubs
 
     ''' <summary>
-    ''' Shared state: MimeEncoding and DecodeMime set this, and HexDecoderEvaluator reads it. It is
-    ''' never reset, so a later call may use the charset left by an earlier one.
+    ''' Shared state: MimeEncoding, DecodeMime and QuotedPrintableDecode set this, and
+    ''' HexDecoderEvaluator reads it.
     ''' </summary>
     Private charSet As String = ""
 
@@ -35,11 +35,11 @@ Public Module modMailSubs
 
             Dim workstring As String = Trim(Mid(FullString, intOpenPos + 1))
             workstring = Replace(workstring, ">", "")
-            ExtractEmail = LCase(workstring)
+            ExtractEmail = workstring
 
         Else
 
-            ExtractEmail = LCase(FullString)
+            ExtractEmail = FullString
 
         End If
 
@@ -50,7 +50,8 @@ Public Module modMailSubs
                 ExtractEmail = Left(ExtractEmail, InStr(ExtractEmail, " ", CompareMethod.Binary) - 1)
             End If
             ExtractEmail = Replace(ExtractEmail, """", "")
-            ExtractEmail = DecodeMime(ExtractEmail)
+            ' Lowercased after decoding, so that base64 in an encoded word keeps its case.
+            ExtractEmail = LCase(DecodeMime(ExtractEmail))
         End If
 
         Exit Function
@@ -179,12 +180,13 @@ ErrorTrap:
                 ElseIf encoding.ToLower().Equals("q") Then
                     ' use Regex.Replace function to replace any quoted-printable
                     ' characters with their decoded equivalent, using the HexDecoderEvaluator
-                    ' to do the character conversion
-                    Dim rx As Regex = New Regex("(\=([0-9A-F][0-9A-F]))", RegexOptions.IgnoreCase)
-                    ' HexDecoderEvaluator converts one byte at a time, so these two common UTF-8
-                    ' sequences are swapped first.
+                    ' to do the character conversion. Each run of escapes is decoded together.
+                    Dim rx As Regex = New Regex("(\=([0-9A-F][0-9A-F]))+", RegexOptions.IgnoreCase)
+                    ' These two common UTF-8 sequences are swapped first for an apostrophe and a
+                    ' space. An underscore stands for a space in an encoded word.
                     value = Replace(value, "=E2=80=99", "'")
                     value = Replace(value, "=C2=A0", " ")
+                    value = Replace(value, "_", " ")
 
                     decResult = decResult & rx.Replace(value, dc)
                 Else
@@ -212,14 +214,15 @@ ErrorTrap:
     End Function
 
     ''' <summary>
-    ''' Uses the charSet left by the last MIME call; when that is empty, the =XX escapes stay as
-    ''' they are.
+    ''' Decodes the =XX escapes in the given charset, us-ascii unless one is given; when that is
+    ''' empty, the =XX escapes stay as they are.
     ''' </summary>
-    Public Function QuotedPrintableDecode(ByVal strContent As String) As String
+    Public Function QuotedPrintableDecode(ByVal strContent As String, Optional ByVal strCharSet As String = "us-ascii") As String
 
         'This function decodes a quoted printable string
+        charSet = strCharSet
         Dim dc As MatchEvaluator = New MatchEvaluator(AddressOf HexDecoderEvaluator)
-        Dim rx As Regex = New Regex("(\=([0-9A-F][0-9A-F]))", RegexOptions.IgnoreCase)
+        Dim rx As Regex = New Regex("(\=([0-9A-F][0-9A-F]))+", RegexOptions.IgnoreCase)
         strContent = Replace(strContent, "=E2=80=99", "'")
         strContent = Replace(strContent, "=C2=A0", " ")
         Return rx.Replace(strContent, dc)
@@ -235,11 +238,12 @@ ErrorTrap:
 
             If charSet <> "" Then
 
-                ' Each =XX becomes a single byte decoded on its own, so a multibyte character
-                ' comes out as separate characters.
-                Dim i As Integer = Convert.ToInt32(m.Groups(2).Value, 16)
-                Dim bytes(0) As Byte
-                bytes(0) = Convert.ToByte(i)
+                ' The bytes of a whole run of =XX escapes are decoded together, so a multibyte
+                ' character comes out whole.
+                Dim bytes(m.Groups(2).Captures.Count - 1) As Byte
+                For i As Integer = 0 To bytes.Length - 1
+                    bytes(i) = Convert.ToByte(m.Groups(2).Captures(i).Value, 16)
+                Next
                 strValue = System.Text.Encoding.GetEncoding(charSet).GetString(bytes)
 
             End If

@@ -28,13 +28,18 @@ Public Class EditServerTests
         Dim cServer As New clsServer("pop.example.test", 0)
         Dim cForm As New frmEditServer
         cForm.DataToForm(cServer, True)
+        Dim KeptOpen As Boolean
         Dim PortShown As String = ShowDialogAndDo(cForm, Sub()
                                                             Find(cForm, "txtTitle").Text = "Home"
+                                                            Find(cForm, "txtPort").Text = "pop"
+                                                            CType(Find(cForm, "cmdOk"), Button).PerformClick()
+                                                            KeptOpen = cForm.Visible AndAlso cServer.Title = ""
                                                             Find(cForm, "txtPort").Text = "995"
                                                             Find(cForm, "txtUsername").Text = "anne"
                                                             CType(Find(cForm, "cmdOk"), Button).PerformClick()
                                                         End Sub)
         Assert.Equal("110", PortShown)
+        Assert.True(KeptOpen)
         Assert.False(cForm.Cancelled)
         Assert.Equal("Home", cServer.Title)
         Assert.Equal(995, cServer.Port)

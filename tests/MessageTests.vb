@@ -9,7 +9,7 @@ Public Class MessageTests
         "From: Anne Smith <anne@example.test>", "To: Bob <bob@example.test>", "Cc: carl@example.test",
         "Subject: =?iso-8859-1?Q?Caf=E9=20menu?=", "MIME-Version: 1.0", "Content-Type: multipart/mixed; boundary=""b1""", "",
         "--b1", "Content-Type: text/plain; charset=iso-8859-1", "Content-Transfer-Encoding: quoted-printable", "",
-        "Gr=FC=DFe aus K=F6ln", "--b1", "Content-Type: application/pdf; name=""report.pdf""",
+        "Gr=FC=DFe aus K=F6ln, file_name?=3D", "--b1", "Content-Type: application/pdf; name=""report.pdf""",
         "Content-Transfer-Encoding: base64", "", "JVBERi0xLjQK", "--b1", "Content-Type: message/rfc822", "",
         "From: dora@example.test", "Subject: inner", "", "inner body", "--b1--", ""}, vbCrLf)
 
@@ -31,14 +31,14 @@ Public Class MessageTests
         Assert.Equal("Café menu", cMessage.Subject)
         Assert.Equal(3, cMessage.MimePartCount)
         Assert.Equal("text/plain", cMessage.MimePart(1).ContentType)
-        Assert.Equal("Grüße aus Köln", cMessage.MimePart(1).Content)
+        Assert.Equal("Grüße aus Köln, file_name?=", cMessage.MimePart(1).Content)
         Assert.Equal("report.pdf", cMessage.MimePart(2).Filename)
         Assert.Equal("JVBERi0xLjQK", cMessage.MimePart(2).Content)
         Assert.Equal("message/rfc822", cMessage.MimePart(3).ContentType)
         Assert.StartsWith("From: dora@example.test", cMessage.MimePart(3).Content)
         Assert.Equal("report.pdf * Attached_Msg 1.eml * ", cMessage.AttachmentFilenames)
         Assert.True(cMessage.HasAttachment)
-        Assert.Equal("Grüße aus Köln", cMessage.StrippedBody)
+        Assert.Equal("Grüße aus Köln, file_name?=", cMessage.StrippedBody)
 
         Dim cHeaders As clsMessage = Parse(MultipartText, True)
         Assert.Equal("Café menu", cHeaders.Subject)
@@ -50,9 +50,9 @@ Public Class MessageTests
     Public Sub StripsAnHtmlBodyAfterDecodingIt()
         Dim cMessage As clsMessage = Parse("From: a@example.test" & vbCrLf & "Content-Type: text/html; charset=utf-8" & vbCrLf &
             "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf &
-            Convert.ToBase64String(Encoding.ASCII.GetBytes("<p>Fish &amp; chips</p>" & vbCrLf & "<p>&#35;5</p>")) & vbCrLf)
-        Assert.Equal("<p>Fish & chips</p> <p>#5</p>", cMessage.StrippedBody)
-        Assert.Equal("Fish & chips#5", cMessage.HtmlStrippedBody)
+            Convert.ToBase64String(Encoding.UTF8.GetBytes("<p>Café &amp; chips</p>" & vbCrLf & "<p>&#35;5</p>")) & vbCrLf)
+        Assert.Equal("<p>Café & chips</p> <p>#5</p>", cMessage.StrippedBody)
+        Assert.Equal("Café & chips#5", cMessage.HtmlStrippedBody)
     End Sub
 
     <Fact>
@@ -148,6 +148,8 @@ Public Class MessageTests
         Assert.Equal("bob@example.test", Assert.Single(cMail.To).Address)
         Assert.Equal("carl@example.test", Assert.Single(cMail.CC).Address)
         Assert.Equal(3, cMail.Attachments.Count)
+        Assert.Equal("report.pdf", cMail.Attachments(1).Name)
+        Assert.Equal("%PDF-1.4" & vbLf, New StreamReader(cMail.Attachments(1).ContentStream).ReadToEnd())
     End Sub
 
     <Fact>
@@ -181,8 +183,8 @@ Public Class MessageTests
         Assert.Equal("", MimeEncoding("plain"))
         Assert.Equal("Café menu", DecodeMime("=?iso-8859-1?q?Caf=E9?= =?utf-8?B?IG1lbnU=?="))
         Assert.Equal("Re: =?utf-8?q?x?=", DecodeMime("Re: =?utf-8?q?x?="))
-        MimeEncoding("=?iso-8859-1?q?x?=")
-        Assert.Equal("Köln", QuotedPrintableDecode("K=F6ln"))
+        Assert.Equal("Grüße aus Köln", DecodeMime("=?utf-8?q?Gr=C3=BC=C3=9Fe_aus_K=C3=B6ln?="))
+        Assert.Equal("Köln", QuotedPrintableDecode("K=F6ln", "iso-8859-1"))
     End Sub
 
     <Fact>
@@ -195,6 +197,8 @@ Public Class MessageTests
         Assert.Equal(New Date(2026, 12, 15, 3, 30, 0) + Offset, cMessage.SendDateInLocalZone)
         cMessage = Parse("Date: Mon, 14 Dec 2026 22:30:00 -0330" & vbCrLf & PlainText)
         Assert.Equal(New Date(2026, 12, 15, 2, 0, 0) + Offset, cMessage.SendDateInLocalZone)
+        cMessage = Parse("Date: Tue, 15 Dec 2026 10:00:00 GMT" & vbCrLf & PlainText)
+        Assert.Equal(New Date(2026, 12, 15, 10, 0, 0) + Offset, cMessage.SendDateInLocalZone)
     End Sub
 
     <Fact>
