@@ -159,7 +159,6 @@ ErrorTrap:
         ' that is not an encoded word makes the whole input come back undecoded.
         While workstring.Length > 0
             Dim r As Match = Regex.Match(workstring, "=\?(?<charset>.*?)\?(?<encoding>[qQbB])\?(?<value>.*?)\?=")
-            Dim dc As MatchEvaluator = New MatchEvaluator(AddressOf HexDecoderEvaluator)
 
             If r.Success Then
                 charSet = r.Groups("charset").Value
@@ -178,17 +177,9 @@ ErrorTrap:
                     End If
 
                 ElseIf encoding.ToLower().Equals("q") Then
-                    ' use Regex.Replace function to replace any quoted-printable
-                    ' characters with their decoded equivalent, using the HexDecoderEvaluator
-                    ' to do the character conversion. Each run of escapes is decoded together.
-                    Dim rx As Regex = New Regex("(\=([0-9A-F][0-9A-F]))+", RegexOptions.IgnoreCase)
-                    ' These two common UTF-8 sequences are swapped first for an apostrophe and a
-                    ' space. An underscore stands for a space in an encoded word.
-                    value = Replace(value, "=E2=80=99", "'")
-                    value = Replace(value, "=C2=A0", " ")
-                    value = Replace(value, "_", " ")
-
-                    decResult = decResult & rx.Replace(value, dc)
+                    ' An underscore stands for a space in an encoded word; the rest is decoded as
+                    ' quoted-printable in the word's charset.
+                    decResult = decResult & QuotedPrintableDecode(Replace(value, "_", " "), charSet)
                 Else
 
                     ' was not a valid multipart email header.  go ahead and just return
