@@ -8,7 +8,7 @@ Imports LibLorbetoWin.Globals
 ''' password are held in plain text here and stored encrypted.
 ''' </summary>
 Public Class clsServer
-    Private cHtml As New XMLClasses.clsXml
+    Private cXml As New XMLClasses.clsXml
 
     Public ID As Integer = 0
     Private mvarTitle As String = ""
@@ -122,21 +122,21 @@ Public Class clsServer
 
         Try
 
-            Address = cHtml.ExtractString(XMLData, "<Address>", "</Address>")
-            Me.Title = cHtml.ExtractString(XMLData, "<Title>", "</Title>")
-            Port = cHtml.ExtractInt(XMLData, "<Port>", "</Port>")
-            ID = cHtml.ExtractInt(XMLData, "<ID>", "</ID>")
-            AuthorisationRqd = cHtml.ExtractBool(XMLData, "<AuthorisationRqd>", "</AuthorisationRqd>")
-            DeleteOnRetrieve = cHtml.ExtractBool(XMLData, "<DeleteOnRetrieve>", "</DeleteOnRetrieve>")
-            StopAtLast = cHtml.ExtractBool(XMLData, "<StopAtLast>", "</StopAtLast>")
-            SSLRqd = cHtml.ExtractBool(XMLData, "<SSLRqd>", "</SSLRqd>")
+            Address = cXml.ExtractString(XMLData, "<Address>", "</Address>")
+            Me.Title = cXml.ExtractString(XMLData, "<Title>", "</Title>")
+            Port = cXml.ExtractInt(XMLData, "<Port>", "</Port>")
+            ID = cXml.ExtractInt(XMLData, "<ID>", "</ID>")
+            AuthorisationRqd = cXml.ExtractBool(XMLData, "<AuthorisationRqd>", "</AuthorisationRqd>")
+            DeleteOnRetrieve = cXml.ExtractBool(XMLData, "<DeleteOnRetrieve>", "</DeleteOnRetrieve>")
+            StopAtLast = cXml.ExtractBool(XMLData, "<StopAtLast>", "</StopAtLast>")
+            SSLRqd = cXml.ExtractBool(XMLData, "<SSLRqd>", "</SSLRqd>")
 
-            Username = Globals.cDecrypt.DecryptWithUnwrap(cHtml.ExtractString(XMLData, "<Username>", "</Username>"))
+            Username = Globals.cDecrypt.DecryptWithUnwrap(cXml.ExtractString(XMLData, "<Username>", "</Username>"))
             ' PasswordV2 is preferred; an empty result falls back to the <Password> tag so files
             ' holding only that tag still load.
-            Password = Globals.cDecrypt.DecryptWithUnwrapW(cHtml.ExtractString(XMLData, "<PasswordV2>", "</PasswordV2>"))
+            Password = Globals.cDecrypt.DecryptWithUnwrapW(cXml.ExtractString(XMLData, "<PasswordV2>", "</PasswordV2>"))
             If Password = "" Then
-                Password = Globals.cDecrypt.DecryptWithUnwrap(cHtml.ExtractString(XMLData, "<Password>", "</Password>"))
+                Password = Globals.cDecrypt.DecryptWithUnwrap(cXml.ExtractString(XMLData, "<Password>", "</Password>"))
             End If
 
 
@@ -164,28 +164,28 @@ Public Class clsServer
 
             Dim workString As String
 
-            workString = vbTab & vbTab & cHtml.EncloseInt(ID, "<ID>", "</ID>")
+            workString = vbTab & vbTab & cXml.EncloseInt(ID, "<ID>", "</ID>")
             ReturnString.AppendLine(workString)
 
-            workString = vbTab & vbTab & cHtml.EncloseString(Address, "<Address>", "</Address>")
+            workString = vbTab & vbTab & cXml.EncloseString(Address, "<Address>", "</Address>")
             ReturnString.AppendLine(workString)
 
-            workString = vbTab & vbTab & cHtml.EncloseString(Me.Title, "<Title>", "</Title>")
+            workString = vbTab & vbTab & cXml.EncloseString(Me.Title, "<Title>", "</Title>")
             ReturnString.AppendLine(workString)
 
-            workString = vbTab & vbTab & cHtml.EncloseInt(Port, "<Port>", "</Port>")
+            workString = vbTab & vbTab & cXml.EncloseInt(Port, "<Port>", "</Port>")
             ReturnString.AppendLine(workString)
 
-            workString = vbTab & vbTab & cHtml.EncloseBool(AuthorisationRqd, "<AuthorisationRqd>", "</AuthorisationRqd>")
+            workString = vbTab & vbTab & cXml.EncloseBool(AuthorisationRqd, "<AuthorisationRqd>", "</AuthorisationRqd>")
             ReturnString.AppendLine(workString)
 
-            workString = vbTab & vbTab & cHtml.EncloseBool(DeleteOnRetrieve, "<DeleteOnRetrieve>", "</DeleteOnRetrieve>")
+            workString = vbTab & vbTab & cXml.EncloseBool(DeleteOnRetrieve, "<DeleteOnRetrieve>", "</DeleteOnRetrieve>")
             ReturnString.AppendLine(workString)
 
-            workString = vbTab & vbTab & cHtml.EncloseBool(StopAtLast, "<StopAtLast>", "</StopAtLast>")
+            workString = vbTab & vbTab & cXml.EncloseBool(StopAtLast, "<StopAtLast>", "</StopAtLast>")
             ReturnString.AppendLine(workString)
 
-            workString = vbTab & vbTab & cHtml.EncloseBool(SSLRqd, "<SSLRqd>", "</SSLRqd>")
+            workString = vbTab & vbTab & cXml.EncloseBool(SSLRqd, "<SSLRqd>", "</SSLRqd>")
             ReturnString.AppendLine(workString)
 
 
@@ -195,11 +195,11 @@ Public Class clsServer
 
                 '''''' Encrypted Passwords and Usernames
 
-                workString = vbTab & vbTab & cHtml.EncloseString(cEncrypt.EncryptThenWrap(Username), "<Username>", "</Username>")
+                workString = vbTab & vbTab & cXml.EncloseString(cEncrypt.EncryptThenWrap(Username), "<Username>", "</Username>")
                 ReturnString.AppendLine(workString)
                 ' Only PasswordV2 is written, so the next save after loading a <Password> entry
                 ' stores it in the V2 form.
-                workString = vbTab & vbTab & cHtml.EncloseString(cEncrypt.EncryptThenWrapW(Password), "<PasswordV2>", "</PasswordV2>")
+                workString = vbTab & vbTab & cXml.EncloseString(cEncrypt.EncryptThenWrapW(Password), "<PasswordV2>", "</PasswordV2>")
                 ReturnString.AppendLine(workString)
 
             Catch ex As Exception

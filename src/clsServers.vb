@@ -10,7 +10,7 @@ Imports System.Reflection
 Public Class clsServers
     Implements System.Collections.IEnumerable
 
-    Private cHtml As New XMLClasses.clsXml
+    Private cXml As New XMLClasses.clsXml
 
     Private colServers As New Collection
     Private ServersFile As String
@@ -54,8 +54,8 @@ Public Class clsServers
 
         ' STYLE:    ANALYSED OK     26 JUNE 2006
         Dim workstring As String
-        Dim tempString() As String
-        Dim HtmlLength As Integer
+        Dim ServerBlocks() As String
+        Dim ServerIndex As Integer
         Dim ServerInstance As clsServer
 
         LoadServers = False
@@ -66,22 +66,22 @@ Public Class clsServers
             Clear()
 
             workstring = ""
-            ReDim tempString(1)
+            ReDim ServerBlocks(1)
 
             cFile.ReadUnicodeForced(ServersFile, workstring)
 
-            cHtml.ExtractXMLArray(workstring, "<SERVERS>", "</SERVERS>", "</SERVER>", tempString)
+            cXml.ExtractXMLArray(workstring, "<SERVERS>", "</SERVERS>", "</SERVER>", ServerBlocks)
 
-            For HtmlLength = 0 To UBound(tempString)
+            For ServerIndex = 0 To UBound(ServerBlocks)
 
                 ' Text compare makes this case-insensitive, which lets it match the <Server> tag
                 ' that DataAsXML writes. Pieces with no opening tag are skipped.
-                If InStr(1, tempString(HtmlLength), "<SERVER>", CompareMethod.Text) > 0 Then
+                If InStr(1, ServerBlocks(ServerIndex), "<SERVER>", CompareMethod.Text) > 0 Then
 
                     ServerInstance = New clsServer
                     ' The parse result is not checked: a block that fails still gets added, and
                     ' its ID of 0 is replaced by a generated one.
-                    ServerInstance.CreateFromXML(tempString(HtmlLength))
+                    ServerInstance.CreateFromXML(ServerBlocks(ServerIndex))
 
                     ' A blank title falls back to the address, so ServerByTitle has something to
                     ' match.
@@ -97,9 +97,9 @@ Public Class clsServers
 
                 End If
 
-            Next 'HtmlLength
+            Next 'ServerIndex
 
-            Erase tempString
+            Erase ServerBlocks
 
             LoadServers = True
 
