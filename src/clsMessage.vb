@@ -177,7 +177,7 @@ Public Class clsMessage
 
         ' Any runtime error is logged and execution resumes at the next statement. Parsing is
         ' therefore best effort and can leave fields partly set.
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
 
         ' A POP3 "+OK " status line is removed once, from the start. strMessage is ByRef, so the
         ' caller's string loses it too.
@@ -397,7 +397,7 @@ Public Class clsMessage
         End If
 
         Exit Sub
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
     End Sub
@@ -437,7 +437,7 @@ L0:
         Dim sbTemp As StringBuilder
         Dim lngPos As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
 
         strRaw = m_RawMessage
 
@@ -540,7 +540,7 @@ L0:
         End If
 
         Return strRaw
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
         Return strRaw
@@ -567,7 +567,7 @@ L0:
     ''' outright and strips tags.
     ''' </summary>
     Private Sub CreateStrippedBody()
-        On Error GoTo L1
+        On Error GoTo ErrorTrap
 
         Dim MIMEPartNum As Short
         Dim BodyText As String = ""
@@ -627,7 +627,7 @@ L0:
             HtmlStrippedBody = ""
         End If
         Exit Sub
-L1:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
     End Sub
@@ -635,7 +635,7 @@ L1:
     Private Sub DecodeHeader(ByRef Header As String, ByRef ContentType As String, ByRef ContentEncoding As String, ByRef CharSet As String, ByRef BoundaryString As String, ByRef Format As String)
         'Decode given header returning content type, encoding and boundary string
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
 
         ContentType = ExtractContentType(Header)
 
@@ -653,7 +653,7 @@ L1:
         BoundaryString = ExtractBoundaryString(Header)
 
         Exit Sub
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
     End Sub
@@ -665,7 +665,7 @@ L0:
         Dim vChar As String
         Dim vBoundaryString As String = ""
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
 
         ' The match is case-insensitive. One opening quote is skipped, then reading runs to a
         ' closing quote, a CR or the end of the text. Quotes and CR are removed and the result
@@ -689,7 +689,7 @@ L0:
         End If
 
         Return ReturnVal
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
         Return ReturnVal
@@ -706,7 +706,7 @@ L0:
         Dim iSemicolon As Integer
         Dim iEndOfHeader As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
 
         ' A match at or beyond the header's blank line belongs to the body and returns "". If the
         ' text has no blank line, iEndOfHeader is 0 and any match is rejected.
@@ -743,7 +743,7 @@ L0:
         ReturnVal = vTemp.Trim
 
         Return ReturnVal
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
         Return ReturnVal
@@ -753,7 +753,7 @@ L0:
         'This function returns Mime content encoding of part
         Dim ReturnVal As String = ""
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
 
         Dim iLen As Integer
         Dim iLen2 As Integer
@@ -787,7 +787,7 @@ L0:
         ReturnVal = Replace(Trim(vTemp), Chr(34), "")
 
         Return ReturnVal
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
         Return ReturnVal
@@ -797,7 +797,7 @@ L0:
         'This function returns Mime char set of part
         Dim ReturnVal As String = ""
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
         Dim iLen As Integer
         Dim iLen2 As Integer
         Dim iSemicolon As Integer
@@ -832,7 +832,7 @@ L0:
         ReturnVal = Replace(Trim(vTemp), Chr(34), "")
 
         Return ReturnVal
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
         Return ReturnVal
@@ -842,7 +842,7 @@ L0:
         'This function returns Mime format of part
         Dim ReturnVal As String = ""
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
         Dim iLen As Integer
         Dim iLen2 As Integer
         Dim iSemicolon As Integer
@@ -876,7 +876,7 @@ L0:
         ReturnVal = Replace(Trim(vTemp), Chr(34), "")
 
         Return ReturnVal
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
         Return ReturnVal
@@ -886,7 +886,7 @@ L0:
         'Extracts the filename from the header
         Dim ReturnVal As String = ""
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
 
         Dim vTemp As String = ""
         ' "name=" also matches inside "filename=", so whichever of the two comes first is used.
@@ -947,7 +947,7 @@ L0:
         End If
 
         Return ReturnVal
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
         Return ReturnVal
@@ -959,7 +959,7 @@ L0:
     ''' </summary>
     Private Function AppendExtension(Filename As String, ContentType As String) As String
         'Adds the file extension if it doesn't already have one
-        On Error GoTo L3
+        On Error GoTo ErrorTrap
 
         If InStr(Filename, ".") = 0 Then
             'No extension
@@ -979,7 +979,7 @@ L0:
         AppendExtension = Filename
 
         Exit Function
-L3:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
     End Function
@@ -1012,7 +1012,7 @@ L3:
 
         'This function adds a section of MIME text to the message
 
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
 
         objMimeType = New clsMimeType
 
@@ -1030,7 +1030,7 @@ L3:
         Me.MimeParts.Add(objMimeType)
 
         Exit Sub
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
     End Sub
@@ -1088,7 +1088,7 @@ L0:
 
         'Now for each section, extract the header and the body
         'Get Section Header
-        On Error GoTo L0
+        On Error GoTo ErrorTrap
         vEndOfHeader = InStr(PieceOfText, vbCrLf & vbCrLf)
         ' Left(vEndOfHeader + 3) keeps the header together with its four line-break characters.
         ' The Extract functions need these to find the end of the header; without them, they all
@@ -1150,7 +1150,7 @@ L0:
         'Add this as a mime part
         AddMimePart(vContentType, vSectionBody, vFilename, vNothing, vContentEncoding, vCharset, vFormat)
         Exit Sub
-L0:
+ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
         Resume Next
     End Sub
