@@ -114,9 +114,9 @@ Public Class clsMessage
         Dim cReply As New MailMessage
         cReply.Subject = Me.Subject
         ' To_Email falls back to DeliveredTo_Email when the message had no To header.
-        Dim vRecip As New MailAddress((ExtractEmail(Me.To_Email)), ExtractName(Me.To_Email))
+        Dim vRecip As New MailAddress(ExtractEmail(Me.To_Email), ExtractName(Me.To_Email))
         cReply.To.Add(vRecip)
-        cReply.From = New MailAddress((ExtractEmail(Me.[From])), ExtractName(Me.[From]))
+        cReply.From = New MailAddress(ExtractEmail(Me.From), ExtractName(Me.From))
         If Me.CC.Trim() <> "" Then
             ' MailAddressCollection.Add takes a comma-separated list, so semicolon separators are
             ' turned into commas.
@@ -131,7 +131,7 @@ Public Class clsMessage
             cReply.ReplyTo = New MailAddress(Me.ReplyTo)
         End If
         If Me.Sender.Trim() <> "" Then
-            cReply.Sender = New MailAddress((ExtractEmail(Me.Sender)), ExtractName(Me.Sender))
+            cReply.Sender = New MailAddress(ExtractEmail(Me.Sender), ExtractName(Me.Sender))
         End If
         cReply.Body = Me.MessageBody.Trim()
         cReply.BodyEncoding = System.Text.Encoding.UTF8
@@ -1076,7 +1076,6 @@ ErrorTrap:
     ''' </summary>
     Private Sub NewDecodePart(ByRef PieceOfText As String)
         Dim vFilename As String
-        Dim vNothing As String = ""
         Dim vBoundaryString As String = ""
         Dim vEndOfHeader As Integer
         Dim vSectionHeader As String
@@ -1148,7 +1147,7 @@ ErrorTrap:
             End If
         End If
         'Add this as a mime part
-        AddMimePart(vContentType, vSectionBody, vFilename, vNothing, vContentEncoding, vCharset, vFormat)
+        AddMimePart(vContentType, vSectionBody, vFilename, "", vContentEncoding, vCharset, vFormat)
         Exit Sub
 ErrorTrap:
         cLog.AddAction(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod)
