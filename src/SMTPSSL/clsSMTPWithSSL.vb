@@ -34,8 +34,7 @@ Public Class clsSMTPWithSSL
 
         Property User() As String
             Get
-                Dim strUser As String = Me.m_user
-                Return strUser
+                Return Me.m_user
             End Get
             Set(ByVal value As String)
                 Me.m_user = value
@@ -44,8 +43,7 @@ Public Class clsSMTPWithSSL
 
         Property Pass() As String
             Get
-                Dim strPass As String = Me.m_pass
-                Return strPass
+                Return Me.m_pass
             End Get
             Set(ByVal value As String)
                 Me.m_pass = value
@@ -54,8 +52,7 @@ Public Class clsSMTPWithSSL
 
         Property Server() As String
             Get
-                Dim strServer As String = Me.m_server
-                Return strServer
+                Return Me.m_server
             End Get
             Set(ByVal value As String)
                 Me.m_server = value
@@ -63,8 +60,7 @@ Public Class clsSMTPWithSSL
         End Property
         Property Port() As Integer
             Get
-                Dim intPort As Integer = Me.m_port
-                Return intPort
+                Return Me.m_port
             End Get
             Set(ByVal value As Integer)
                 Me.m_port = value
@@ -202,10 +198,9 @@ Public Class clsSMTPWithSSL
         ' Splits on ";" if one appears anywhere, otherwise on ",". A list mixing both is split on
         ' semicolons only.
         If (cMessage.CC.Contains(Delimiter)) Then
-            CCSplit = (Strings.Split(cMessage.CC, Delimiter))
+            CCSplit = Strings.Split(cMessage.CC, Delimiter)
         Else
-            Dim comma As String = ","
-            CCSplit = (Strings.Split(cMessage.CC, comma))
+            CCSplit = Strings.Split(cMessage.CC, ",")
         End If
 
         Dim cc_All As String = ""
@@ -228,10 +223,9 @@ Public Class clsSMTPWithSSL
         Dim BCCSplit() As String
 
         If (cMessage.BCC.Contains(Delimiter)) Then
-            BCCSplit = (Strings.Split(cMessage.BCC, Delimiter))
+            BCCSplit = Strings.Split(cMessage.BCC, Delimiter)
         Else
-            Dim comma As String = ","
-            BCCSplit = (Strings.Split(cMessage.BCC, comma))
+            BCCSplit = Strings.Split(cMessage.BCC, ",")
         End If
 
         Dim BCC_All As String = ""
@@ -407,11 +401,10 @@ Public Class clsSMTPWithSSL
 
         RaiseEvent Status("Sending " & H.Trim())
 
-        Dim User As String = m_credential.User
-        User = "localhost"
+        Dim HeloDomain As String = "localhost"
 
-        cLog.AddAction("Sending " & H & User)
-        SendData(H & User)
+        cLog.AddAction("Sending " & H & HeloDomain)
+        SendData(H & HeloDomain)
 
         Dim resp As String = GetSMTPString()
         If resp.StartsWith("250") = True Then
