@@ -3,8 +3,7 @@ Public Class clsTimezone
     Public Function GetTimezoneBias() As String
         'Bias from UTC
         Dim TimeBias As String
-        Dim tsOffset As New TimeSpan
-        tsOffset = TimeZone.CurrentTimeZone.GetUtcOffset(Now)
+        Dim tsOffset As TimeSpan = TimeZone.CurrentTimeZone.GetUtcOffset(Now)
 
         ' Hours keep their sign and minutes are taken as absolute. For example, +5:30 gives "0530"
         ' and -3:30 gives "-0330".
@@ -26,39 +25,38 @@ Public Class clsTimezone
         If iBias = 0 Then iBias = InStrRev(DateString, "+")
 
 
-        Dim TimeZoneBias2 As String = ""
+        Dim MessageBias As String = ""
         If iBias > 0 Then
-            TimeZoneBias2 = Mid(DateString, iBias)
+            MessageBias = Mid(DateString, iBias)
             DateString = Left(DateString, iBias - 1)
         End If
 
         ' Removes the weekday name that comes before the comma.
-        Dim iColon As Long = InStr(DateString, ",")
+        Dim iComma As Long = InStr(DateString, ",")
 
-        If iColon > 0 Then
-            DateString = Mid(DateString, iColon + 1)
+        If iComma > 0 Then
+            DateString = Mid(DateString, iComma + 1)
         End If
 
         DateString = Trim(DateString)
 
-        TimeZoneBias2 = Trim(TimeZoneBias2)
+        MessageBias = Trim(MessageBias)
         ' A zone name such as "GMT" or "UT" in place of an offset is dropped and counts as +0000.
-        If TimeZoneBias2 = "" Then
+        If MessageBias = "" Then
             If Right(DateString, 1) Like "[A-Za-z]" Then DateString = Trim(Left(DateString, InStrRev(DateString, " ")))
-            TimeZoneBias2 = "+0000"
+            MessageBias = "+0000"
         End If
-        Dim mm As Integer = Right(TimeZoneBias2, 2)
-        Dim hh As Integer = Val(Left(TimeZoneBias2, Len(TimeZoneBias2) - 2))
+        Dim mm As Integer = Right(MessageBias, 2)
+        Dim hh As Integer = Val(Left(MessageBias, Len(MessageBias) - 2))
 
         Dim d As Date = DateValue(DateString)
         d = d.Add(TimeValue(DateString).TimeOfDay)
         d = d.Subtract(New TimeSpan(hh, Math.Sign(hh) * mm, 0))
 
-        Dim TimeZoneBias As String = GetTimezoneBias()
-        mm = Right(TimeZoneBias, 2)
-        hh = Val(Left(TimeZoneBias, Len(TimeZoneBias) - 2))
-        Dim d2 As Date = d.Add(New TimeSpan(hh, Math.Sign(hh) * mm, 0))
-        Return d2
+        Dim LocalBias As String = GetTimezoneBias()
+        mm = Right(LocalBias, 2)
+        hh = Val(Left(LocalBias, Len(LocalBias) - 2))
+        Return d.Add(New TimeSpan(hh, Math.Sign(hh) * mm, 0))
 
     End Function
 
