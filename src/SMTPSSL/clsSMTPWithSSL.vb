@@ -438,12 +438,7 @@ Public Class clsSMTPWithSSL
         ' loop discards the rest until the reply to AUTH LOGIN arrives. A read error is passed on,
         ' which fails the login.
         Do
-
-            Try
-                Resp = Reader.ReadLine
-            Catch ex As Exception
-                Throw New Exception(ex.Message)
-            End Try
+            Resp = GetSMTPString()
         Loop Until Resp Is Nothing OrElse Resp.StartsWith("250") = False
         ' A 334 reply is the server's prompt for the base64 user name.
         If Resp.StartsWith("334") = True Then
